@@ -10,8 +10,15 @@ Partial Public Class Form1
     Private WithEvents MyRDKApp As Palisade.RdkPia.RDKApplication
 
     Dim severityDistribution As Palisade.RdkPia.RDKDistribution
+    Dim claimCountDistribution As Palisade.RdkPia.RDKDistribution
 
     Public Const TWIPS_PER_PIXEL As Integer = 15
+
+    ' Claims model: claims a year, cost of one claim, and iterations a simulation
+    Public Const MEAN_CLAIMS_PER_YEAR As Double = 10
+    Public Const MEAN_CLAIM_COST As Double = 5000
+    Public Const STDDEV_CLAIM_COST As Double = 2000
+    Public Const NUM_ITERATIONS As Integer = 1000
 
     Private Sub RDKApp_Create()
         MyRDKApp = New Palisade.RdkPia.RDKApplicationClass()
@@ -54,6 +61,25 @@ Partial Public Class Form1
         End Try
 
         AddHandler cmdSimulate.Click, AddressOf cmdSimulate_Click
+    End Sub
+
+    Private Sub cmdSimulate_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+        ' @RISK distributions for the number of claims in a year and the cost of each claim
+        claimCountDistribution = MyRDKApp.NewPoisson(MEAN_CLAIMS_PER_YEAR)
+        severityDistribution = MyRDKApp.NewLognorm(MEAN_CLAIM_COST, STDDEV_CLAIM_COST)
+
+        MyRDKApp.Simulate(NUM_ITERATIONS)
+
+        picRiskGraph.Image = MyRDKApp.GetGraph(picRiskGraph.Width, picRiskGraph.Height)
+        LabelNumIterations.Text = "Iterations: " & MyRDKApp.NumIterations
+    End Sub
+
+    ' One iteration: the total cost of a year's claims
+    Private Sub MyRDKApp_Iteration(ByRef output As Double) Handles MyRDKApp.Iteration
+        output = 0
+        For claim As Integer = 1 To CInt(claimCountDistribution.Sample())
+            output += severityDistribution.Sample()
+        Next
     End Sub
 End Class
 End Namespace
