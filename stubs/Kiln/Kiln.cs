@@ -11,7 +11,7 @@ public sealed class KilnServer
     private readonly Action<string> _output;
     private readonly List<Player> _players = new();
     private readonly Dictionary<string, (Action<CommandContext> Run, string Usage)> _commands = new(StringComparer.OrdinalIgnoreCase);
-    private readonly List<(Mod Mod, MethodInfo Method, bool ReceiveCanceled)> _subscribers = new();
+    private readonly List<(Mod Mod, MethodInfo Method, Type Event, bool ReceiveCanceled)> _subscribers = new();
 
     public KilnServer(Action<string> output)
     {
@@ -36,8 +36,8 @@ public sealed class KilnServer
         mod.Commands = new CommandService(this);
         mod.Kiln = this;
         foreach (var method in mod.GetType().GetMethods(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic))
-            if (method.GetCustomAttribute<SubscribeAttribute>() is { } subscribe)
-                _subscribers.Add((mod, method, subscribe.ReceiveCanceled));
+            if (method.GetCustomAttribute<SubscribeAttribute>() is { } subscribe && method.GetParameters() is [var e])
+                _subscribers.Add((mod, method, e.ParameterType, subscribe.ReceiveCanceled));
         mod.OnLoad();
     }
 
@@ -111,7 +111,7 @@ public sealed class KilnServer
         e.Canceled = e.DeniedByZone != 0;
         if (e is BuildEvent build && e.Canceled) build.Outcome = BuildOutcome.DeniedProtected;
         foreach (var s in _subscribers.ToList())
-            if (s.Method.GetParameters() is [var p] && p.ParameterType == e.GetType() && (!e.Canceled || s.ReceiveCanceled))
+            if (s.Event == e.GetType() && (!e.Canceled || s.ReceiveCanceled))
                 s.Method.Invoke(s.Mod, [e]);
         return !e.Canceled;
     }

@@ -86,9 +86,9 @@ Namespace Palisade.RdkPia
                 For Each output As Double In outputs
                     counts(If(high > low, Math.Min(BINS - 1, CInt(Math.Floor((output - low) / (high - low) * BINS))), 0)) += 1
                 Next
-                Dim barWidth As Single = CSng(width - 2 * MARGIN) / BINS
+                Dim barWidth As Single = CSng(width - 2 * MARGIN) / BINS, highest As Integer = counts.Max()
                 For i As Integer = 0 To BINS - 1
-                    Dim barHeight As Single = CSng(height - 2 * MARGIN) * counts(i) / counts.Max()
+                    Dim barHeight As Single = CSng(height - 2 * MARGIN) * counts(i) / highest
                     g.FillRectangle(Brushes.SteelBlue, MARGIN + i * barWidth, height - MARGIN - barHeight, barWidth - 1, barHeight)
                 Next
                 g.DrawLine(Pens.Black, MARGIN, height - MARGIN, width - MARGIN, height - MARGIN)
