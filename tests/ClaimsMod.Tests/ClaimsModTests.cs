@@ -23,7 +23,8 @@ public sealed class ClaimsModTests : IDisposable
         _server.Load(_mod, _dir);
     }
 
-    private Player Join(string name, ulong steam = 0, bool admin = false, double x = 0) => _server.Join(name, steam, new WorldPosition(x, 64, 0), admin);
+    private Player Join(string name, ulong steam = 0, bool admin = false, double x = 0, double y = 64, double z = 0) =>
+        _server.Join(name, steam, new WorldPosition(x, y, z), admin);
 
     private string Said(Player? who, string line)
     {
@@ -165,9 +166,9 @@ public sealed class ClaimsModTests : IDisposable
     {
         Start("""{ "name": "Dome", "shape": "Sphere", "center": [0, 64, 0], "radius": 10, "owners": ["x1", "7"], "allowAdmins": true }""",
             """{ "name": "Plot", "center": [100, 64, 0], "radius": 10, "maxY": 70 }""");
-        Assert.True(_server.Try(_server.Join("Bo", 0, new WorldPosition(9, 64, 9), false), "build"));
-        Assert.False(_server.Try(_server.Join("Cy", 0, new WorldPosition(109, 64, 9), false), "build"));
-        Assert.True(_server.Try(_server.Join("Di", 0, new WorldPosition(100, 71, 0), false), "build"));
+        Assert.True(_server.Try(Join("Bo", x: 9, z: 9), "build"));
+        Assert.False(_server.Try(Join("Cy", x: 109, z: 9), "build"));
+        Assert.True(_server.Try(Join("Di", x: 100, y: 71), "build"));
         Assert.False(_server.Try(Join("Gus"), "build"));
         Assert.True(_server.Try(Join("Ann", 7), "build"));
         Assert.True(_server.Try(Join("Eve", admin: true), "build"));
