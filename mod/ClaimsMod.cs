@@ -45,6 +45,8 @@ public sealed class ClaimsMod : Mod
     private readonly List<ZoneHandle> _zones = new();
     /// <summary>Last time each (player, zone) pair was told off; so walking is not a chat flood.</summary>
     private readonly Dictionary<(uint Player, uint Zone), DateTime> _lastTold = new();
+    /// <summary>Set while claims.json is not valid JSON, so Save never writes the empty memory config over it.</summary>
+    private bool _configInvalid;
 
     private string ConfigPath => Path.Combine(Context.DataDirectory, "claims.json");
 
@@ -68,6 +70,8 @@ public sealed class ClaimsMod : Mod
     public override void OnUnload()
     {
         _command?.Dispose();
+        foreach (var zone in _zones) zone.Dispose();
+        _zones.Clear();
     }
 
     /// <summary>Reads claims.json (writing a starter file on first run) and registers every claim. Re-run by /claim reload.</summary>
@@ -89,11 +93,13 @@ public sealed class ClaimsMod : Mod
         try
         {
             _config = JsonSerializer.Deserialize<Config>(File.ReadAllText(ConfigPath), Json) ?? new Config();
+            _configInvalid = false;
         }
         catch (JsonException ex)
         {
             Log.Error($"claims: {ConfigPath} is not valid JSON ({ex.Message}); no claims loaded");
             _config = new Config();
+            _configInvalid = true;
             // On invalid JSON the old zones are already gone, so a broken file leaves the server
             // with no protection until it is fixed.
             return;
@@ -102,9 +108,12 @@ public sealed class ClaimsMod : Mod
         Log.Info($"claims: {_zones.Count} claim(s) protected: {string.Join(", ", _config.Claims.Select(c => c.Name))}");
     }
 
-    /// <summary>Writes claims.json back from the memory config.</summary>
-    private void Save() =>
+    /// <summary>Writes claims.json back from the memory config, unless the file could not be read.</summary>
+    private void Save()
+    {
+        if (_configInvalid) throw new CommandException($"{ConfigPath} is not valid JSON; fix it and run /claim reload");
         File.WriteAllText(ConfigPath, JsonSerializer.Serialize(_config, Json));
+    }
 
     /// <summary>Turns one claim into a registered zone; bad entries are warned past and skipped.</summary>
     private void Apply(ClaimConfig c)
@@ -267,7 +276,7 @@ public sealed class ClaimsMod : Mod
                 var pos = Kiln.Players.PositionOf(ctx.Source.Player!) ?? throw new CommandException("your position is unknown");
                 // Names are matched case-insensitively here and in Find, so "Home" and "home"
                 // cannot coexist.
-                if (_config.Claims.Any(c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+                if (_config.Claims.Any(c => string.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase)))
                     throw new CommandException($"a claim named '{name}' exists");
                 var steam = ctx.Source.SteamId;
                 var claim = new ClaimConfig
@@ -325,7 +334,7 @@ public sealed class ClaimsMod : Mod
     }
 
     private ClaimConfig Find(string name) =>
-        _config.Claims.FirstOrDefault(c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase))
+        _config.Claims.FirstOrDefault(c => string.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase))
             ?? throw new CommandException($"no claim named '{name}'");
 
     private sealed class Config
@@ -337,10 +346,7 @@ public sealed class ClaimsMod : Mod
 
     private sealed class ClaimConfig
     {
-        /// <summary>
-        /// Name may be null from JSON; list, Find and the duplicate check call Equals on it and
-        /// would throw for an unnamed claim.
-        /// </summary>
+        /// <summary>Name may be null from JSON; Find and the duplicate check then match nothing.</summary>
         public string? Name { get; set; }
         public string? Owner { get; set; }
         public string? Shape { get; set; }

@@ -54,6 +54,8 @@ public sealed class ClaimsModTests : IDisposable
         Assert.False(_server.Try(Join("Bo"), "build"));
         Assert.True(_server.Try(Join("Cy", x: 50), "build"));
         Assert.True(_server.Try(Join("Di", x: 90), "build"));
+        _server.Unload(_mod);
+        Assert.True(_server.Try(Join("Ed"), "build"));
     }
 
     [Fact]
@@ -64,6 +66,8 @@ public sealed class ClaimsModTests : IDisposable
         Said(null, "/claim reload");
         Assert.Contains(_out, l => l.StartsWith("[error] claims:") && l.Contains("not valid JSON"));
         Assert.True(_server.Try(Join("Bo"), "build"));
+        Assert.EndsWith("is not valid JSON; fix it and run /claim reload", Said(Join("Ann", 7, admin: true), "/claim here Yard"));
+        Assert.Equal("{ nope", File.ReadAllText(Path.Combine(_dir, "claims.json")));
     }
 
     [Fact]
