@@ -41,7 +41,7 @@ public sealed class ClaimsMod : Mod
 
     private Config _config = new();
     private CommandRegistration? _command;
-    private readonly Dictionary<uint, ClaimsMod.ClaimConfig> _byZone = new();
+    private readonly Dictionary<uint, ClaimConfig> _byZone = new();
     private readonly List<ZoneHandle> _zones = new();
     /// <summary>Last time each (player, zone) pair was told off; so walking is not a chat flood.</summary>
     private readonly Dictionary<(uint Player, uint Zone), DateTime> _lastTold = new();
