@@ -301,8 +301,7 @@ public sealed class ClaimsMod : Mod
                 var target = ctx.Player(2);
                 // Only online players have a Steam id here, so an offline target cannot be
                 // trusted.
-                Player? onlineTarget = Kiln.Players.Find(target.Entity);
-                ulong steam = onlineTarget?.SteamId ?? 0;
+                ulong steam = Kiln.Players.Find(target.Entity)?.SteamId ?? 0;
                 if (steam == 0) throw new CommandException($"{target.Name}'s Steam id is unknown");
                 var id = steam.ToString(CultureInfo.InvariantCulture);
                 if (!claim.Owners.Contains(id)) claim.Owners.Add(id);
